@@ -87,9 +87,9 @@ Public Class DbSqLiteDataAccess
 
 
             mvDataConnection.ConnectionString = mvConnectionString
-            'set password
-            mvDataConnection.SetPassword(sPassword)
             mvDataConnection.Open()
+            'encrypt the database with the password
+            mvDataConnection.ChangePassword(sPassword)
             mvDataConnection.Close()
 
             Return True

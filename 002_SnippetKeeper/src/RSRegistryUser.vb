@@ -66,7 +66,7 @@ Public Class RSRegistryUser
 
             If IsRegKeyOpen() = False Then Throw New Exception("Reg key is not open.")
 
-            _userappkey.SetValue(strValueName, strValue, RegistryValueKind.MultiString)
+            _userappkey.SetValue(strValueName, Split(strValue, vbCrLf), RegistryValueKind.MultiString)
 
             Return True
 
@@ -143,7 +143,7 @@ Public Class RSRegistryUser
 
             If IsRegKeyOpen() = False Then Throw New Exception("Reg key is not open.")
 
-            Return _userappkey.GetValue(strValueName).ToString
+            Return String.Join(vbCrLf, CType(_userappkey.GetValue(strValueName), String()))
         Catch ex As Exception
             _lastError = ex.Message
             Return ""
@@ -185,7 +185,7 @@ Public Class RSRegistryUser
             _lastError = ""
 
             If IsRegKeyOpen() = False Then Throw New Exception("Reg key is not open.")
-            _userappkey.SetValue(strValueName, "", RegistryValueKind.MultiString)
+            _userappkey.SetValue(strValueName, New String() {}, RegistryValueKind.MultiString)
             Return True
         Catch ex As Exception
             _lastError = ex.Message

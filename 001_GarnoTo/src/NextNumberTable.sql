@@ -1,0 +1,1 @@
+CREATE TABLE NextNumberTable (NextNumberKey TEXT, NextNumberValue INTEGER, NextNumberTimestamp TEXT)
