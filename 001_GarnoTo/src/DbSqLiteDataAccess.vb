@@ -317,6 +317,7 @@ Public Class DbSqLiteDataAccess
 
             Dim dt As DataTable
             dt = ExecuteSqlQuery(sSQL)
+            If dt Is Nothing Then Throw New Exception(GetLastError())
             If dt.Rows.Count < 1 Then
                 'do nothing
             Else
@@ -333,7 +334,7 @@ Public Class DbSqLiteDataAccess
 
             ' The counter starts at 0, and the timestamp written here is the one GetNextNumber
             ' matches in its update.
-            sSQL = "insert into NextNumberTable (NextNumberKey,NextNumberValue,NextNumberTimestamp) " & "VALUES('" & Replace(sAppKey, "'", "''") & "',0,'" & dtNEWFoundtimestamp.ToString & "')"
+            sSQL = "insert into NextNumberTable (NextNumberKey,NextNumberValue,NextNumberTimestamp) " & "VALUES('" & Replace(Trim(sAppKey), "'", "''") & "',0,'" & dtNEWFoundtimestamp.ToString & "')"
 
             Dim iResultCount As Integer
             Using dbcommand As New SQLiteCommand(sSQL, mvDataConnection)
@@ -368,6 +369,7 @@ Public Class DbSqLiteDataAccess
 
             Dim dt As DataTable
             dt = ExecuteSqlQuery(sSQL)
+            If dt Is Nothing Then Throw New Exception(GetLastError())
             ' A missing key counts as already deleted and returns True, but with a message left in
             ' mvLastError.
             If dt.Rows.Count < 1 Then
@@ -381,7 +383,7 @@ Public Class DbSqLiteDataAccess
             'get the current timestamp
             dtNEWFoundtimestamp = Now
 
-            sSQL = "delete from NextNumberTable where NextNumberKey = '" & Replace(sAppKey, "'", "''") & "'"
+            sSQL = "delete from NextNumberTable where NextNumberKey = '" & Replace(Trim(sAppKey), "'", "''") & "'"
             Dim iResultCount As Integer
             Using dbcommand As New SQLiteCommand(sSQL, mvDataConnection)
 
@@ -558,8 +560,8 @@ Public Class DbSqLiteDataAccess
             If uniquetimestampfile = True Then
                 ' For example, D:\Data\Snippets.db backed up to D:\Bak gives
                 ' D:\Bak\Snippets_BAK_<stamp>.db, where the stamp is the current time in
-                ' yyyyMMddhhmmssfffff format.
-                strDestinationFile = strDestinationDirectory.Trim & "\" & System.IO.Path.GetFileNameWithoutExtension(strSqLiteFile) & "_" & strBackupSuffix.Trim & "_" & Format(Now, "yyyyMMddhhmmssfffff") & System.IO.Path.GetExtension(strSqLiteFile)
+                ' yyyyMMddHHmmssfffff format.
+                strDestinationFile = strDestinationDirectory.Trim & "\" & System.IO.Path.GetFileNameWithoutExtension(strSqLiteFile) & "_" & strBackupSuffix.Trim & "_" & Format(Now, "yyyyMMddHHmmssfffff") & System.IO.Path.GetExtension(strSqLiteFile)
             Else
                 ' Without the stamp the name is fixed, for example D:\Bak\Snippets_BAK.db, so a
                 ' second backup hits the exists check below.
