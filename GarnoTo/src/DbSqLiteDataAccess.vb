@@ -289,7 +289,7 @@ Public Class DbSqLiteDataAccess
             Using dbcommand As New SQLiteCommand(sSQL, mvDataConnection)
                 iResultCount = dbcommand.ExecuteNonQuery()
                 If iResultCount <> 1 Then
-                    Throw New Exception(CStr(iResultCount) & " rows were updated when trying to set new next number. GetNextNumber failed.")
+                    Throw New Exception(iResultCount & " rows were updated when trying to set new next number. GetNextNumber failed.")
                 End If
                 'only return upon 1 row affected by the update
 
@@ -341,7 +341,7 @@ Public Class DbSqLiteDataAccess
                 iResultCount = dbcommand.ExecuteNonQuery()
                 If iResultCount <> 1 Then
                     'the insert failed
-                    Throw New Exception(CStr(iResultCount) & " rows were inserted when trying to set new next number. CreateNextNumber failed.")
+                    Throw New Exception(iResultCount & " rows were inserted when trying to set new next number. CreateNextNumber failed.")
                 End If
 
                 Return True
@@ -379,10 +379,6 @@ Public Class DbSqLiteDataAccess
                 Return True
             End If
 
-            Dim dtNEWFoundtimestamp As DateTime
-            'get the current timestamp
-            dtNEWFoundtimestamp = Now
-
             sSQL = "delete from NextNumberTable where NextNumberKey = '" & Replace(Trim(sAppKey), "'", "''") & "'"
             Dim iResultCount As Integer
             Using dbcommand As New SQLiteCommand(sSQL, mvDataConnection)
@@ -391,7 +387,7 @@ Public Class DbSqLiteDataAccess
 
                 ' Any count other than exactly one row deleted is reported as a failure.
                 If iResultCount <> 1 Then ' then bad
-                    Throw New Exception(CStr(iResultCount) & " rows were deleted when trying to set new next number. CreateNextNumber failed.")
+                    Throw New Exception(iResultCount & " rows were deleted when trying to set new next number. CreateNextNumber failed.")
                 End If
 
                 Return True
@@ -501,12 +497,10 @@ Public Class DbSqLiteDataAccess
         Try
 
             mvLastError = ""
-            Dim bSuccess As Boolean
             ' This fails if Snippets already exists, so callers should test with CheckTableExists
             ' first. The tabs only separate column names from their types.
             Dim sSQL As String = "CREATE TABLE 'Snippets' ('ID'" & vbTab & "INTEGER Not NULL PRIMARY KEY AUTOINCREMENT UNIQUE,'SnippetDesc'" & vbTab & "TEXT, 'SnippetText' TEXT,'SnippetNotes'" & vbTab & "TEXT,'SnippetCategory' TEXT,'SnippetType' TEXT)"
-            bSuccess = Me.ExecuteSqlNonQuery(sSQL)
-            If bSuccess = False Then Throw New Exception(Me.GetLastError)
+            If Me.ExecuteSqlNonQuery(sSQL) = False Then Throw New Exception(Me.GetLastError)
             Return True
         Catch ex As Exception
             mvLastError = ex.Message

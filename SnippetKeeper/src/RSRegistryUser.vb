@@ -84,7 +84,7 @@ Public Class RSRegistryUser
 
             If IsRegKeyOpen() = False Then Throw New Exception("Reg key is not open.")
 
-            _userappkey.SetValue(strValueName, CType(iValue, Object), RegistryValueKind.DWord)
+            _userappkey.SetValue(strValueName, iValue, RegistryValueKind.DWord)
 
             Return True
 
@@ -117,7 +117,6 @@ Public Class RSRegistryUser
     End Function
 
     Public Function GetUserAppValueDword(ByVal strValueName As String) As Integer
-        Dim iValue As Integer = 0
         Try
             _lastError = ""
 
