@@ -270,20 +270,20 @@ Public Class DbSqLiteDataAccess
             Dim row As DataRow
             'if a record is returned, get the older settings
 
-            Dim dtOLDdata As DateTime
+            Dim dtOLDtimestamp As DateTime
             Dim iNEWintValue As Integer
             Dim dtNEWtimestamp As DateTime
 
             'get the current values
             row = dt.Rows(0)
-            dtOLDdata = CDate(row.Item("NextNumberTimestamp"))
+            dtOLDtimestamp = CDate(row.Item("NextNumberTimestamp"))
             ' For example, a stored value of 4 reserves and returns 5.
             iNEWintValue = CInt(row.Item("NextNumberValue") + 1)
             dtNEWtimestamp = Now
 
             'try to UPDATE the number after reserving the next value by INCREMENTING the value
             'check by getting comity count and see if only 1 row affected
-            sSQL = "Update NextNumberTable SET " & "NextNumberValue = " & iNEWintValue & "," & "NextNumberTimestamp='" & dtNEWtimestamp.ToString & "'" & " WHERE NextNumberKey = '" & Replace(Trim(sAppKey), "'", "''") & "' and NextNumberTimestamp='" & dtOLDdata.ToString & "'"
+            sSQL = "Update NextNumberTable SET " & "NextNumberValue = " & iNEWintValue & "," & "NextNumberTimestamp='" & dtNEWtimestamp.ToString & "'" & " WHERE NextNumberKey = '" & Replace(Trim(sAppKey), "'", "''") & "' and NextNumberTimestamp='" & dtOLDtimestamp.ToString & "'"
 
             Dim iResultCount As Integer
             Using dbcommand As New SQLiteCommand(sSQL, mvDataConnection)
@@ -328,13 +328,13 @@ Public Class DbSqLiteDataAccess
             End If
 
             'if a record is not returned do an insert
-            Dim dtNEWFoundtimestamp As DateTime
+            Dim dtNEWtimestamp As DateTime
 
-            dtNEWFoundtimestamp = Now
+            dtNEWtimestamp = Now
 
             ' The counter starts at 0, and the timestamp written here is the one GetNextNumber
             ' matches in its update.
-            sSQL = "insert into NextNumberTable (NextNumberKey,NextNumberValue,NextNumberTimestamp) " & "VALUES('" & Replace(Trim(sAppKey), "'", "''") & "',0,'" & dtNEWFoundtimestamp.ToString & "')"
+            sSQL = "insert into NextNumberTable (NextNumberKey,NextNumberValue,NextNumberTimestamp) " & "VALUES('" & Replace(Trim(sAppKey), "'", "''") & "',0,'" & dtNEWtimestamp.ToString & "')"
 
             Dim iResultCount As Integer
             Using dbcommand As New SQLiteCommand(sSQL, mvDataConnection)
