@@ -2,7 +2,7 @@ Imports System.IO
 Imports Xunit
 
 ''' <summary>
-''' The jobs of GarnoTo.DbSqLiteDataAccess, each on database files in a folder of its own.
+''' Tests of GarnoTo.DbSqLiteDataAccess, each on database files in a folder of its own.
 ''' </summary>
 Public Class DbSqLiteDataAccessTests
     Implements IDisposable

@@ -2,7 +2,7 @@ Imports Microsoft.Win32
 Imports Xunit
 
 ''' <summary>
-''' The jobs of SnippetKeeper.RSRegistryUser, each under a key of its own that is removed afterwards.
+''' Tests of SnippetKeeper.RSRegistryUser, each under a key of its own that is removed afterwards.
 ''' </summary>
 Public Class RSRegistryUserTests
     Implements IDisposable
